@@ -102,9 +102,9 @@ Public Class Form1
         Me.Invalidate()
     End Sub
     Public Function MovePiece(dx As Integer, dy As Integer) As Boolean
-        ' Every move attempt clears the flag, whether or not it succeeds.
-        lastRotation = False ' reset rotation flag
+        ' Only a move that happens clears the flag.
         If Not Collision(pieceX + dx, pieceY + dy, currentPiece) Then
+            lastRotation = False ' reset rotation flag
             pieceX += dx
             pieceY += dy
             Return True
