@@ -91,8 +91,10 @@ Public Class Form1
 
     Public Sub GameLoop(sender As Object, e As EventArgs)
         time += 0.05F
-        ' Eases 10% of the remaining gap to zoomTarget each tick.
+        ' Eases 10% of the remaining gap to zoomTarget each tick. A clear's target of 1.4 holds for
+        ' one tick, then the zoom eases back to 1.0.
         zoom += (zoomTarget - zoom) * 0.1F
+        zoomTarget = 1.0
 
         If Not MovePiece(0, 1) Then
             MergePiece()
@@ -171,7 +173,6 @@ Public Class Form1
                 ' row that now sits here.
                 y += 1 ' Check the same row again
 
-                zoomTarget = 1.0
                 score += 100
                 ' The level rises only when the score lands exactly on a multiple of 500 right
                 ' after this +100. The interval drops 40 ms per level: 400, 360, ... 120, then a
@@ -264,10 +265,11 @@ Public Class Form1
             Next
         Next
 
+        Dim labelFont As New Font("Arial", 12)
         If holdPiece IsNot Nothing Then
             Dim holdX As Integer = 290
             Dim holdY As Integer = 200
-            g.DrawString("HOLD", New Font("Arial", 12), Brushes.DarkSlateGray, holdX, holdY - 30)
+            g.DrawString("HOLD", labelFont, Brushes.DarkSlateGray, holdX, holdY - 30)
             For y = 0 To holdPiece.GetLength(0) - 1
                 For x = 0 To holdPiece.GetLength(1) - 1
                     If holdPiece(y, x) = 1 Then
@@ -277,11 +279,12 @@ Public Class Form1
             Next
         End If
 
-        g.DrawString("NEXT", New Font("Arial", 12), Brushes.DarkSlateGray, nextX, 20)
+        g.DrawString("NEXT", labelFont, Brushes.DarkSlateGray, nextX, 20)
 
-        g.DrawString("Score: " & score, New Font("Arial", 12), Brushes.Black, 10, 10)
-        g.DrawString("Level: " & level, New Font("Arial", 12), Brushes.Black, 10, 30)
-        g.DrawString("Combo: " & combo, New Font("Arial", 12), Brushes.Black, 10, 50)
+        g.DrawString("Score: " & score, labelFont, Brushes.Black, 10, 10)
+        g.DrawString("Level: " & level, labelFont, Brushes.Black, 10, 30)
+        g.DrawString("Combo: " & combo, labelFont, Brushes.Black, 10, 50)
+        labelFont.Dispose()
 
         If gameOver Then
             g = e.Graphics
@@ -311,6 +314,8 @@ Public Class Form1
             quitRect = New Rectangle(centerX - 80, centerY + 60, 160, 40)
             g.FillRectangle(Brushes.Red, quitRect)
             g.DrawString("QUIT", scoreFont, Brushes.White, quitRect.X + 45, quitRect.Y + gridW)
+            titleFont.Dispose()
+            scoreFont.Dispose()
         End If
 
 
@@ -393,6 +398,11 @@ Public Class Form1
             currentPiece = temp
             pieceX = (gridW - currentPiece.GetLength(1)) \ 2
             pieceY = -1
+            If Collision(pieceX, pieceY, currentPiece) Then
+                gameTimer.Stop()
+                gameOver = True
+                Me.Invalidate()
+            End If
         End If
         holdUsed = True
     End Sub
@@ -415,7 +425,9 @@ Public Class Form1
 
         ' At depth 1, only the outer square is filled.
         If depth <= 0 Then Return
-        g.FillRectangle(New SolidBrush(pieceColor), x, y, size, size)
+        Using b As New SolidBrush(pieceColor)
+            g.FillRectangle(b, x, y, size, size)
+        End Using
 
 
         If fractalMode = True Then
