@@ -84,8 +84,8 @@ Public Class Form1
         pieceY = -1
         If Collision(pieceX, pieceY, currentPiece) Then
             gameTimer.Stop()
-            gameOver = True ' <<< set game over
-            Me.Invalidate() ' <<< repaint to show game over screen
+            gameOver = True
+            Me.Invalidate()
         End If
     End Sub
 
