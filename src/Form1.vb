@@ -287,7 +287,6 @@ Public Class Form1
         labelFont.Dispose()
 
         If gameOver Then
-            g = e.Graphics
             Using overlay As New SolidBrush(Color.FromArgb(180, Color.Black))
                 g.FillRectangle(overlay, 0, 0, Me.Width, Me.Height)
             End Using
@@ -375,8 +374,7 @@ Public Class Form1
         End If
     End Sub
     Public Sub PlayFractalNote()
-        Dim r = rand.Next(5)
-        Select Case r
+        Select Case rand.Next(5)
             Case 0 : My.Computer.Audio.PlaySystemSound(SystemSounds.Beep)
             Case 1 : Console.Beep(440, 100) ' A
             Case 2 : Console.Beep(523, 100) ' C
